@@ -60,7 +60,9 @@ Partial Class showKB
                 Me.spanKB.Visible = True
             End If
         Catch ex As Exception
-
+            System.Diagnostics.Trace.TraceError(ex.ToString())
+            spanKB.InnerHtml = "<b>The requested knowledge base could not be read!</b>"
+            Me.spanKB.Visible = True
         End Try
 
     End Sub

@@ -51,6 +51,17 @@ Public Class ShowKBTests
     End Sub
 
     <Fact>
+    Public Sub SaysCouldNotBeReadForAnArticleWithoutItsAnswer()
+        Dim broken As String = Path.Combine(Site.Root, "src", "Bin", "Data_Broken.xml")
+        File.WriteAllText(broken, "<ProblemsData><problemtype type=""Account"" id=""1"" /></ProblemsData>")
+        Try
+            Assert.Contains("The requested knowledge base could not be read!", Site.Page("category=Broken&type=Account&id=1"))
+        Finally
+            File.Delete(broken)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ShowsNothingForACategoryWithNoFile()
         Assert.DoesNotContain("spanKB", Site.Page("category=None&type=Account&id=1"))
     End Sub
