@@ -26,21 +26,21 @@ Partial Class showKB
 
 
     Private Sub listArticles(ByVal strCategory As String, ByVal strType As String, ByVal strKBid As String)
-        Dim xmlErrorMsg As String = Server.MapPath(".") & "\Bin\Data_" & strCategory & ".xml"
+        Dim strXMLFile As String = Server.MapPath(".") & "\Bin\Data_" & strCategory & ".xml"
         Try
             ' The trailing separator stops a sibling folder such as "Bin2" from passing the prefix
             ' check below. GetFullPath resolves any ".." in the category first.
             Dim strBinFolder As String = Path.GetFullPath(Server.MapPath(".") & "\Bin") & Path.DirectorySeparatorChar
-            xmlErrorMsg = Path.GetFullPath(xmlErrorMsg)
-            If Not xmlErrorMsg.StartsWith(strBinFolder, StringComparison.OrdinalIgnoreCase) Then
+            strXMLFile = Path.GetFullPath(strXMLFile)
+            If Not strXMLFile.StartsWith(strBinFolder, StringComparison.OrdinalIgnoreCase) Then
                 Exit Sub
             End If
-            Dim oXMLFile As System.IO.FileInfo = New System.IO.FileInfo(xmlErrorMsg)
+            Dim oXMLFile As System.IO.FileInfo = New System.IO.FileInfo(strXMLFile)
             If oXMLFile.Exists Then
                 Dim doc As XmlDocument = New XmlDocument
                 Dim SelectedNodes As XmlNodeList = Nothing
 
-                doc.Load(xmlErrorMsg)
+                doc.Load(strXMLFile)
                 If doc.ChildNodes.Count > 0 Then
                     SelectedNodes = doc.SelectNodes("//ProblemsData/problemtype[@type=" & XPathLiteral(strType) & " and @id=" & XPathLiteral(strKBid) & "]")
                     If Not SelectedNodes Is Nothing Then
